@@ -348,10 +348,10 @@ Public Class Configuration
         ' Get the assembly location and strip the assembly name
         Dim lsAssemblyPath As String
         lsAssemblyPath = System.Reflection.Assembly.GetExecutingAssembly.Location
-        ' Strips the file name after the last backslash. For example,
+        ' Strips the file name after the last directory separator. For example,
         ' C:\Svc\ResponseService.dll becomes C:\Svc.
         lsAssemblyPath = lsAssemblyPath.Substring(0, _
-          lsAssemblyPath.LastIndexOf("\"))
+          lsAssemblyPath.LastIndexOf(IO.Path.DirectorySeparatorChar))
 
         ' Load the configuration from the xml file
         xmlDoc = New XmlDocument

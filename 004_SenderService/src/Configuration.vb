@@ -33,7 +33,7 @@ Public Class Configuration
         ' Strips the file name from the assembly path, so "C:\Svc\Sender.exe" gives "C:\Svc" and
         ' config.xml is read from beside the executable.
         lcPath = [Assembly].GetExecutingAssembly.Location
-        lcPath = lcPath.Substring(0, lcPath.LastIndexOf("\"))
+        lcPath = lcPath.Substring(0, lcPath.LastIndexOf(IO.Path.DirectorySeparatorChar))
 
         lcConfigFile = New XmlDocument
         lcConfigFile.Load(lcPath & "\config.xml")
