@@ -262,7 +262,7 @@ Public Class Response
             lsXML = lsXML & "<ExtranetError>" & ControlChars.CrLf
             lsXML = lsXML & vbTab & "<TransExeDate>" & ldNow.Year.ToString & "-" & ldNow.Month.ToString.PadLeft(2, "0"c) & "-" & ldNow.Day.ToString.PadLeft(2, "0"c) & "</TransExeDate>" & ControlChars.CrLf
             lsXML = lsXML & vbTab & "<TransExeTime>" & ldNow.Hour.ToString.PadLeft(2, "0"c) & ":" & ldNow.Minute.ToString.PadLeft(2, "0"c) & ":" & ldNow.Second.ToString.PadLeft(2, "0"c) & "</TransExeTime>" & ControlChars.CrLf
-            lsXML = lsXML & vbTab & "<TransExeType tc=""0"">" & CStr(loException.ToString()) & "</TransExeType>" & ControlChars.CrLf
+            lsXML = lsXML & vbTab & "<TransExeType tc=""0"">" & Security.SecurityElement.Escape(loException.ToString()) & "</TransExeType>" & ControlChars.CrLf
             lsXML = lsXML & "</ExtranetError>" & ControlChars.CrLf
 
             ' Get response

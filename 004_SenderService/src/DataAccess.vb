@@ -104,7 +104,11 @@ Public Class DataAccess
 
     End Sub
 
-    Public Function Execute(ByVal psSQL As String) As DataSet
+    ''' <summary>
+    ''' Values given become the parameters p0, p1 … of the command; the SQL names them {0}, {1} …,
+    ''' which are then replaced by the provider's marker.
+    ''' </summary>
+    Public Function Execute(ByVal psSQL As String, ByVal ParamArray paValues() As Object) As DataSet
         InitalizeDataComponents()
 
         Dim loDataSet As DataSet = New DataSet
@@ -120,6 +124,25 @@ Public Class DataAccess
 
         'Set the command object
         coDbCommand.CommandText = psSQL
+
+        If paValues.Length > 0 Then
+            Dim laMarkers(paValues.Length - 1) As Object
+            For liIndex As Integer = 0 To paValues.Length - 1
+                Dim loParameter As IDbDataParameter = coDbCommand.CreateParameter()
+                loParameter.ParameterName = "p" & liIndex
+                loParameter.Value = paValues(liIndex)
+                coDbCommand.Parameters.Add(loParameter)
+                Select Case ceProvider
+                    Case Provider.OleDb
+                        laMarkers(liIndex) = "?"
+                    Case Provider.SqlServer
+                        laMarkers(liIndex) = "@p" & liIndex
+                    Case Provider.Oracle
+                        laMarkers(liIndex) = ":p" & liIndex
+                End Select
+            Next
+            coDbCommand.CommandText = String.Format(psSQL, laMarkers)
+        End If
 
         Select Case lcSQLCommand.Trim.ToUpper
             Case "SELECT"

@@ -24,6 +24,81 @@ Public Class FACCase
 
 #End Region
 
+#Region " Public Methods "
+
+    ''' <summary>
+    ''' Sends each Pending queue row of CaseID through the transport that its job names. A worker
+    ''' thread runs it; each row ends Sent or Failed.
+    ''' </summary>
+    Public Sub Send()
+
+        Dim loDataTable As DataTable
+        Dim loRow As DataRow
+        Dim loJobXML As XmlDocument
+        Dim loCaseXML As XmlDocument
+        Dim loReinsurerNode As XmlElement
+        Dim loTransport As XmlElement
+        Dim loFileNodes As XmlNodeList
+        Dim laFiles() As String
+        Dim liLoop As Integer
+
+        Try
+
+            coDataAccess.Open(coConfiguration.DatabaseConnectionString)
+            loDataTable = coDataAccess.Execute("SELECT ID, ContactID, JobXML, RequestXML FROM XMLSendQueue WHERE ID = {0} AND SendStatus = {1} ORDER BY ContactID", CInt(CaseID), "Pending").Tables(0)
+            coDataAccess.Close()
+
+            For Each loRow In loDataTable.Rows
+
+                Try
+
+                    loJobXML = New XmlDocument
+                    loJobXML.LoadXml(CStr(loRow("JobXML")))
+                    loCaseXML = New XmlDocument
+                    loCaseXML.LoadXml(CStr(loRow("RequestXML")))
+
+                    loFileNodes = loJobXML.SelectNodes("/Job/FILES/FILE")
+                    ReDim laFiles(loFileNodes.Count - 1)
+                    For liLoop = 0 To loFileNodes.Count - 1
+                        laFiles(liLoop) = loFileNodes(liLoop).InnerText.Trim
+                    Next
+
+                    loReinsurerNode = CType(loJobXML.SelectSingleNode("/Job/REINSURER"), XmlElement)
+
+                    If Not loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']") Is Nothing Then
+                        loTransport = CType(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS"), XmlElement)
+                        SendExtranet(loTransport.InnerText.Trim, loTransport.GetAttribute("UNAME"), loTransport.GetAttribute("PASSWORD"), _
+                            loTransport.GetAttribute("PROXYIP"), loTransport.GetAttribute("PROXYUSERNAME"), loTransport.GetAttribute("PROXYPASSWORD"), _
+                            CStr(loRow("ID")), CStr(loRow("ContactID")), laFiles, loCaseXML)
+                    ElseIf Not loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EMAIL']") Is Nothing Then
+                        loTransport = CType(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EMAIL']/SMTP"), XmlElement)
+                        SendEmail(loTransport.InnerText.Trim, loTransport.GetAttribute("UNAME"), loTransport.GetAttribute("PASSWORD"), _
+                            loTransport.GetAttribute("CERTIFICATE"), loTransport.GetAttribute("RECIPIENT"), _
+                            CStr(loRow("ID")), CStr(loRow("ContactID")), laFiles, loCaseXML)
+                    Else
+                        Throw New Exception("No known transport for the reinsurer.")
+                    End If
+
+                Catch loException As Exception
+
+                    SendError(CStr(loRow("ID")), CStr(loRow("ContactID")), loException)
+
+                End Try
+
+            Next
+
+            loDataTable.Dispose()
+
+        Catch loException As Exception
+
+            coUtility.WriteToEventLog("Send error:" & vbCrLf & vbCrLf & loException.ToString, EventLogEntryType.Error)
+
+        End Try
+
+    End Sub
+
+#End Region
+
 #Region " Private Methods "
 
     Private Function SendExtranet(ByVal psSiteAddress As String, ByVal psUsername As String, ByVal psPassword As String, _

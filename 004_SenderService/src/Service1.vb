@@ -144,6 +144,83 @@ Partial Public Class Service1
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The timer fires once; this loop then runs until OnStop clears cbServiceRunning. Each pass gives
+    ''' every case with Pending rows to a free worker slot and waits for all of them, sends the daily
+    ''' report when it is due, then waits Interval.
+    ''' </summary>
+    Private Sub SenderServiceTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+        Dim loData As DataTable
+        Dim loRow As DataRow
+        Dim loReports As Reports
+        Dim liSlot As Integer
+        Dim ldNextPass As Date
+
+        Try
+            Do While cbServiceRunning
+                If coConfiguration.SendingEnabled And coConfiguration.SendCases() And Not coConfiguration.CasesSent Then
+                    coDataAccess.Open(coConfiguration.DatabaseConnectionString)
+                    loData = coDataAccess.Execute("SELECT DISTINCT ID FROM XMLSendQueue WHERE SendStatus = {0} ORDER BY ID", "Pending").Tables(0)
+                    coDataAccess.Close()
+
+                    For Each loRow In loData.Rows
+                        liSlot = WaitForFreeSlot()
+                        FACCase(liSlot) = New FACCase(coConfiguration)
+                        FACCase(liSlot).CaseID = CStr(loRow("ID"))
+                        SendThread(liSlot) = New Thread(AddressOf FACCase(liSlot).Send)
+                        SendThread(liSlot).Start()
+                    Next loRow
+                    loData.Dispose()
+                    WaitForThreads()
+
+                    ' With a start time the cases go once in that hour; without one, every pass.
+                    If coConfiguration.StartTime.Trim <> "" Then
+                        coConfiguration.CasesSent = True
+                    End If
+                End If
+
+                If coConfiguration.SendReports() And Not coConfiguration.ReportsSent Then
+                    loReports = New Reports(coConfiguration)
+                    loReports.Send()
+                    coConfiguration.UpdateReportTime()
+                End If
+
+                ' Wait in steps of at most a second so that a stop is seen at once.
+                ldNextPass = Now.AddMilliseconds(coConfiguration.Interval)
+                Do While cbServiceRunning And Now < ldNextPass
+                    Thread.Sleep(CInt(Math.Min(1000, (ldNextPass - Now).TotalMilliseconds + 1)))
+                Loop
+            Loop
+        Catch loEx As Exception
+            coUtility.WriteToEventLog("Main Processing Loop error:" & vbCrLf & vbCrLf & loEx.ToString, EventLogEntryType.Error)
+        End Try
+
+        WaitForThreads()
+        cbFinished = True
+    End Sub
+
+    ''' <summary>The index of a slot whose worker is not running, waiting until there is one.</summary>
+    Private Function WaitForFreeSlot() As Integer
+        Dim liSlot As Integer
+        Do
+            For liSlot = 0 To SendThread.Length - 1
+                If SendThread(liSlot) Is Nothing OrElse Not SendThread(liSlot).IsAlive Then
+                    Return liSlot
+                End If
+            Next
+            Thread.Sleep(100)
+        Loop
+    End Function
+
+    Private Sub WaitForThreads()
+        Dim loThread As Thread
+        For Each loThread In SendThread
+            If Not loThread Is Nothing Then
+                loThread.Join()
+            End If
+        Next
+    End Sub
+
 End Class
 
 'Installer class to provide the service with the correct
