@@ -148,7 +148,7 @@ Public Class ResponseServiceTests
         Next
         File.WriteAllText(Path.Combine(lsFolder, "config.xml"), File.ReadAllText(Path.Combine(lsFolder, "config.xml")).Replace("Port=5432", "Port=1"))
         Using loService As New MonoService(Path.Combine(lsFolder, "ResponseService.exe"))
-            Assert.True(WaitFor(Function() EventLogText().Contains("Unable to connect to FAC Console database."), 30))
+            Assert.True(WaitFor(Function() EventLogEntries().Any(Function(e) e.Contains("Source: ResponseService") And e.Contains("Unable to connect to FAC Console database.")), 30))
             Assert.True(WaitFor(Function() loService.Running() Is Nothing, 30))
         End Using
     End Sub

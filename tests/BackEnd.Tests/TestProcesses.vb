@@ -28,10 +28,10 @@ Public Module TestProcesses
         Return lsType.Substring("local:".Length)
     End Function
 
-    ''' <summary>All that the event log holds, as text.</summary>
-    Public Function EventLogText() As String
-        If Not Directory.Exists(EventLogFolder()) Then Return ""
-        Return String.Join(vbLf, Directory.GetFiles(EventLogFolder(), "*.log", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)))
+    ''' <summary>The event log's entries, one text each (Mono writes a file an entry).</summary>
+    Public Function EventLogEntries() As String()
+        If Not Directory.Exists(EventLogFolder()) Then Return New String() {}
+        Return Directory.GetFiles(EventLogFolder(), "*.log", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)).ToArray()
     End Function
 
     Public Function WaitFor(ByVal poCondition As Func(Of Boolean), ByVal piSeconds As Integer) As Boolean
