@@ -45,6 +45,8 @@ Namespace System.ServiceProcess
             If Not File.Exists(lsExe) Then
                 Throw New InvalidOperationException("Cannot start service " & csServiceName & ": " & lsExe & " not found.")
             End If
+            ' A lock file left by a service that ended without stopping keeps mono-service from starting.
+            If ProcessID() = 0 Then File.Delete(LockFile())
             Dim loInfo As New ProcessStartInfo("mono-service", "-l:""" & LockFile() & """ -d:""" & Path.GetDirectoryName(lsExe) & """ """ & lsExe & """")
             loInfo.UseShellExecute = False
             Using loProcess As Process = Process.Start(loInfo)

@@ -43,11 +43,27 @@ Public Module TestProcesses
         Return True
     End Function
 
-    Public Function StartProcess(ByVal psFile As String, ByVal psArguments As String) As Process
+    Public Function Xdotool(ByVal psArguments As String) As String
+        Using loProcess As Process = StartProcess("xdotool", psArguments)
+            Dim lsOutput As String = loProcess.StandardOutput.ReadToEnd()
+            loProcess.WaitForExit()
+            Return lsOutput
+        End Using
+    End Function
+
+    ''' <summary>X, Y, WIDTH and HEIGHT of the first visible window whose name matches, or Nothing.</summary>
+    Public Function WindowGeometry(ByVal psName As String) As Dictionary(Of String, Integer)
+        Dim lsLines() As String = Xdotool("search --onlyvisible --name """ & psName & """ getwindowgeometry --shell").Split(ControlChars.Lf)
+        If lsLines.Length < 5 Then Return Nothing
+        Return lsLines.Take(5).Skip(1).ToDictionary(Function(l) l.Split("="c)(0), Function(l) CInt(l.Split("="c)(1)))
+    End Function
+
+    Public Function StartProcess(ByVal psFile As String, ByVal psArguments As String, Optional ByVal psServices As String = Nothing) As Process
         Dim loInfo As New ProcessStartInfo(psFile, psArguments)
         loInfo.UseShellExecute = False
         loInfo.RedirectStandardOutput = True
         loInfo.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & EventLogFolder()
+        If psServices IsNot Nothing Then loInfo.EnvironmentVariables("SERVICE_MANAGER_DIR") = psServices
         Return Process.Start(loInfo)
     End Function
 
@@ -75,18 +91,25 @@ Public Module TestProcesses
     Public Class MonoService
         Implements IDisposable
 
-        Public ReadOnly LockFile As String = Path.Combine(NewFolder(), "service.lock")
+        Public ReadOnly LockFile As String
         Public ReadOnly Launcher As Process
 
-        Public Sub New(ByVal psExe As String)
+        Public Sub New(ByVal psExe As String, Optional ByVal psLockFile As String = Nothing)
+            LockFile = If(psLockFile, Path.Combine(NewFolder(), "service.lock"))
+            ' A lock file left by a killed service keeps mono-service from starting.
+            If Running() Is Nothing Then File.Delete(LockFile)
             Launcher = StartProcess("mono-service", "-l:""" & LockFile & """ -d:""" & Path.GetDirectoryName(psExe) & """ """ & psExe & """")
             Launcher.WaitForExit()
         End Sub
 
-        ''' <summary>The service's process, once its lock file names one that is alive.</summary>
         Public Function Running() As Process
+            Return Running(LockFile)
+        End Function
+
+        ''' <summary>The service's process, once its lock file names one that is alive.</summary>
+        Public Shared Function Running(ByVal psLockFile As String) As Process
             Dim liID As Integer
-            If Not File.Exists(LockFile) OrElse Not Integer.TryParse(File.ReadAllText(LockFile).Trim(), liID) Then Return Nothing
+            If Not File.Exists(psLockFile) OrElse Not Integer.TryParse(File.ReadAllText(psLockFile).Trim(), liID) Then Return Nothing
             Try
                 Dim loProcess As Process = Process.GetProcessById(liID)
                 If loProcess.HasExited Then Return Nothing
@@ -99,6 +122,13 @@ Public Module TestProcesses
         Public Sub [Stop]()
             Dim loProcess As Process = Running()
             If loProcess IsNot Nothing Then Process.Start("kill", "-TERM " & loProcess.Id).WaitForExit()
+        End Sub
+
+        ''' <summary>Ends the service at once, without OnStop.</summary>
+        Public Sub Kill()
+            Dim loProcess As Process = Running()
+            If loProcess IsNot Nothing Then loProcess.Kill()
+            WaitFor(Function() Running() Is Nothing, 10)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
