@@ -114,12 +114,20 @@ Public Class ResponseServiceTests
     <InlineData(Nothing, "Failed", "Error received from reinsurer.")>
     <InlineData("0", "Failed", "Reply to the request")>
     <InlineData("22", "Pending", "Case returned with status 'Processing'. - Retry 1 of 3")>
+    <InlineData("99", "Pending", "Invalid status received for one or more benefits. - Retry 1 of 3")>
+    <InlineData("<Unknown/>", "Failed", "Invalid response received from reinsurer.")>
     Public Sub RepliesThatDoNotCompleteTheCase(ByVal psReply As String, ByVal psStatus As String, ByVal psMessage As String)
         Using loExtranet As New Extranet()
             QueueCase(loExtranet.Address)
             ' No stored reply: the extranet answers TXResponseCriticalError. tc 0: the TransType is an error.
-            If psReply = "0" Then StoreReply(loExtranet, "0", "")
-            If psReply = "22" Then StoreReply(loExtranet, "55102", Coverage("1", "22", "<ApprovedAmt/><ReinsurerComments/><PermTableRating Percent=""""/>"))
+            Select Case psReply
+                Case "0"
+                    StoreReply(loExtranet, "0", "")
+                Case "22", "99"
+                    StoreReply(loExtranet, "55102", Coverage("1", psReply, "<ApprovedAmt/><ReinsurerComments/><PermTableRating Percent=""""/>"))
+                Case "<Unknown/>"
+                    File.WriteAllText(Path.Combine(loExtranet.Folder, "case-100.xml"), psReply)
+            End Select
             Process()
         End Using
         Assert.Equal(psStatus, QueueRow()("ResponseStatus"))
@@ -131,13 +139,15 @@ Public Class ResponseServiceTests
         TestDatabase.SetConfig("ResponseApp_Interval", 0.05)
         Using loExtranet As New Extranet()
             QueueCase(loExtranet.Address, psStatus:="Pending")
+            ' Not yet due, and past its retries: both stay Pending.
             TestDatabase.Query("INSERT INTO XMLResponseQueue (ID, ContactID, JobXML, RequestXML, ResponseStatus, TimeStart, Retry) SELECT ID, 8, JobXML, RequestXML, 'Pending', @p0, 0 FROM XMLResponseQueue", Now.AddHours(1))
+            TestDatabase.Query("INSERT INTO XMLResponseQueue (ID, ContactID, JobXML, RequestXML, ResponseStatus, TimeStart, Retry) SELECT ID, 9, JobXML, RequestXML, 'Pending', TimeStart, 4 FROM XMLResponseQueue WHERE ContactID = 7")
             StoreReply(loExtranet, "55102", Coverage("1", "24", "<ApprovedAmt>200000</ApprovedAmt><ReinsurerComments/><PermTableRating Percent=""""/>"))
             Using loService As New MonoService(Path.Combine(OutputFolder, "ResponseService.exe"))
                 Assert.True(WaitFor(Function() CStr(QueueRow()("ResponseStatus")) = "Received", 60))
             End Using
         End Using
-        Assert.Equal("Pending", TestDatabase.Scalar("SELECT ResponseStatus FROM XMLResponseQueue WHERE ContactID = 8"))
+        Assert.Equal({"Pending", "Pending"}, TestDatabase.Query("SELECT ResponseStatus FROM XMLResponseQueue WHERE ContactID IN (8, 9)").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
     End Sub
 
     <Fact>
