@@ -10,6 +10,7 @@ Partial Public Class Form1
 
         'Add any initialization after the InitializeComponent() call
         Me.Hide()
+        Me.CreateHandle()
         ' This must follow InitializeComponent because it uses Timer1.
         InitializeNotifyIcon()
     End Sub

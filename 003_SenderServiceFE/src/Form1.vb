@@ -25,6 +25,7 @@ Public Class Form1
         ' The form is never shown. The designer also sets Opacity 0 and ShowInTaskbar False, so
         ' only the tray icon is visible.
         Me.Hide()
+        Me.CreateHandle()
         InitializeNotifyIcon()
 
     End Sub

@@ -24,9 +24,6 @@ Public Class TrayTests
     Private Shared Function StartUIThread() As SynchronizationContext
         Dim loContext As SynchronizationContext = Nothing
         Dim loThread As New Thread(Sub()
-                                       ' The forms' timers change the tray icons off this thread, and Mono's NotifyIcon can then
-                                       ' fail to paint; that must not stop the thread with an error dialog.
-                                       AddHandler Application.ThreadException, Sub(sender, e) Console.WriteLine(e.Exception.Message)
                                        Using loControl As New Control()
                                            loContext = SynchronizationContext.Current
                                        End Using
@@ -141,6 +138,7 @@ Public Class TrayTests
         Dim loProgram As TrayProgram = Program(psProgram)
         Dim lsLock As String = Install(loProgram)
         Using loTray As New Tray(loProgram)
+            Assert.True(CType(loTray.Member("Timer1"), Timers.Timer).SynchronizingObject.InvokeRequired)
             Assert.True(WaitFor(Function() loTray.Icon().Text = loProgram.Stopped, 5))
             Assert.Same(loTray.Member("SendingOffIcon"), loTray.Icon().Icon)
             Using loService As New MonoService(Path.Combine(OutputFolder, loProgram.ServiceExe), lsLock)
