@@ -222,9 +222,9 @@ Partial Public Class Form1
         Try
 
             ResponseService.Start()
-            ' WaitForStatus has no timeout, so the UI and the timer stay blocked until the service
-            ' reports Running.
-            ResponseService.WaitForStatus(ServiceControllerStatus.Running)
+            ' The UI and the timer stay blocked until the service reports Running, or for at most
+            ' 30 seconds, after which the wait fails.
+            ResponseService.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
 
             ' Menu states change only after the wait succeeds. On failure the next tick resets
             ' them from the real status.
@@ -244,7 +244,7 @@ Partial Public Class Form1
         Try
 
             ResponseService.Stop()
-            ResponseService.WaitForStatus(ServiceControllerStatus.Stopped)
+            ResponseService.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromMinutes(2))
 
             NotifyIcon.ContextMenu.MenuItems(0).Enabled = True
             NotifyIcon.ContextMenu.MenuItems(1).Enabled = False

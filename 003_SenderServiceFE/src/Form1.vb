@@ -209,9 +209,9 @@ Public Class Form1
 
         Try
             Me.SenderService.Start()
-            ' This waits with no timeout on the UI thread until the service reports Running. The
-            ' menu changes only after that.
-            Me.SenderService.WaitForStatus(ServiceControllerStatus.Running)
+            ' This waits on the UI thread until the service reports Running, or fails after 30
+            ' seconds. The menu changes only after that.
+            Me.SenderService.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             Me.NotifyIcon.ContextMenu.MenuItems(0).Enabled = False
             Me.NotifyIcon.ContextMenu.MenuItems(1).Enabled = True
 
@@ -228,7 +228,7 @@ Public Class Form1
 
         Try
             Me.SenderService.Stop()
-            Me.SenderService.WaitForStatus(ServiceControllerStatus.Stopped)
+            Me.SenderService.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromMinutes(2))
             Me.NotifyIcon.ContextMenu.MenuItems(0).Enabled = True
             Me.NotifyIcon.ContextMenu.MenuItems(1).Enabled = False
 

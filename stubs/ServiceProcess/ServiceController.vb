@@ -2,7 +2,8 @@
 ' A service is installed as a file named after it in one folder (SERVICE_MANAGER_DIR, by default
 ' "services" under the temp folder) that holds the path of its exe. Start runs the exe under
 ' mono-service with a lock file in that folder; the service runs while the lock file names a live
-' process; Stop sends that process SIGTERM, on which mono-service calls OnStop.
+' process; Stop sends that process SIGTERM, on which mono-service calls OnStop; WaitForStatus
+' polls the status until the timeout, then throws.
 Namespace System.ServiceProcess
 
     Public Enum ServiceControllerStatus
@@ -61,8 +62,10 @@ Namespace System.ServiceProcess
             Process.Start("kill", "-TERM " & liProcessID).WaitForExit()
         End Sub
 
-        Public Sub WaitForStatus(ByVal peDesiredStatus As ServiceControllerStatus)
+        Public Sub WaitForStatus(ByVal peDesiredStatus As ServiceControllerStatus, ByVal pdTimeout As TimeSpan)
+            Dim ldUntil As Date = Now.Add(pdTimeout)
             Do Until Status = peDesiredStatus
+                If Now > ldUntil Then Throw New TimeoutException("Service " & csServiceName & " did not reach " & peDesiredStatus.ToString() & ".")
                 Threading.Thread.Sleep(250)
             Loop
         End Sub

@@ -188,10 +188,15 @@ Public Class TrayTests
         Dim loProgram As TrayProgram = Program(psProgram)
         Install(loProgram, "/nowhere/" & loProgram.ServiceExe)
         Using loTray As New Tray(loProgram)
-            For Each lsAction As String In {"start", "stop"}
-                loTray.Click(If(lsAction = "start", 0, 1))
-                Assert.True(WaitFor(Function() EventLogEntries().Any(Function(e) e.Contains("Source: " & loProgram.Label & " Service FE") And
-                    e.Contains("Unable to " & lsAction & " FAC Console " & loProgram.Label & " Service.")), 10))
+            ' A missing exe fails at once; an exe that mono-service cannot run as a service never
+            ' reports Running, and the wait for it gives up after 30 seconds.
+            For Each lsAction As String In {"start", "stop", "start up"}
+                If lsAction = "start up" Then Install(loProgram, Path.Combine(OutputFolder, "Extranet.exe"))
+                Dim lsMessage As String = "Unable to " & lsAction.Split(" "c)(0) & " FAC Console " & loProgram.Label & " Service."
+                Dim liLogged As Integer = EventLogEntries().Count(Function(e) e.Contains(lsMessage))
+                loTray.Click(If(lsAction = "stop", 1, 0))
+                Assert.True(WaitFor(Function() EventLogEntries().Count(Function(e) e.Contains("Source: " & loProgram.Label & " Service FE") And
+                    e.Contains(lsMessage)) > liLogged, 45))
                 Assert.True(WaitFor(Function() loTray.CloseMessageBoxes() = 1, 5))
             Next
         End Using
