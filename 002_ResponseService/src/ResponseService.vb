@@ -69,7 +69,7 @@ Public Class ResponseService
         '
         'ResponseService
         '
-        Me.ServiceName = "ResponseService"
+        Me.ServiceName = "FACConsoleResponseService"
         CType(Me.ResponseServiceTimer, System.ComponentModel.ISupportInitialize).EndInit()
 
     End Sub
@@ -92,6 +92,7 @@ Public Class ResponseService
             coConfiguration.Load()
             coUtility = New Utility(coConfiguration)
             coDataAccess = New DataAccess(coConfiguration.DatabaseProvider)
+            cbServiceRunning = True
         Catch ex As Exception
             EventLog.WriteEntry(ex.ToString())
             End
@@ -101,7 +102,11 @@ Public Class ResponseService
 
     Protected Overrides Sub OnStop()
         Try
-            ShutdownService()
+            ' Waits for the pass in progress, so that the loop never uses what ShutdownService drops.
+            SyncLock Me
+                cbServiceRunning = False
+                ShutdownService()
+            End SyncLock
         Catch ex As Exception
             EventLog.WriteEntry(ex.ToString())
             End
@@ -109,8 +114,8 @@ Public Class ResponseService
     End Sub
 
     ''' <summary>
-    ''' The timer fires once, since AutoReset is False, and this handler never returns normally: it
-    ''' loops until an exception, then ends the whole process.
+    ''' The timer fires once, since AutoReset is False, and this handler loops until the service
+    ''' stops, or until an exception, which ends the whole process.
     ''' </summary>
     Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ResponseServiceTimer.Elapsed
         Dim loData As DataTable
@@ -118,32 +123,36 @@ Public Class ResponseService
         Dim loRow As DataRow
 
         Try
-            ' Only an exception leaves this loop; the pause between passes comes from the
+            ' Only a stop or an exception leaves this loop; the pause between passes comes from the
             ' configured Interval, not from the timer.
             Do While 1 = 1
-                loResponse = New Response(coConfiguration)
-                If coConfiguration.SendingEnabled Then
-                    coDataAccess.Open(coConfiguration.DatabaseConnectionString)
-                    ' Only Pending rows whose TimeStart has already passed are read, in ID then
-                    ' ContactID order; SQLDate builds the date literal for the configured
-                    ' provider.
-                    loData = coDataAccess.Execute("SELECT ID, ContactID, TimeStart, Retry FROM XMLResponseQueue " & "WHERE ResponseStatus = 'Pending' AND TimeStart < " & coUtility.SQLDate(Now) & " ORDER BY ID, ContactID").Tables(0)
-                    For Each loRow In loData.Rows
-                        ' A Retry value equal to Retries is still sent. Rows above the limit stay
-                        ' Pending and are read again on every pass.
-                        If loRow("Retry") <= coConfiguration.Retries Then
-                            ' Marked Sending before processing so the next pass, which reads only
-                            ' Pending rows, does not pick it up again.
-                            coDataAccess.Execute("UPDATE XMLResponseQueue SET ResponseStatus = 'Sending' WHERE ID = " & loRow("ID") & " AND ContactID = " & loRow("ContactID"))
-                            loResponse.Process(CStr(loRow("ID")), CStr(loRow("ContactID")))
-                        End If
-                    Next loRow
-                    coDataAccess.Close()
-                    loData.Dispose()
-                End If
-                loResponse = Nothing
-                ' Thread.Sleep takes milliseconds, so Interval is in milliseconds.
-                Thread.Sleep(CInt(coConfiguration.Interval))
+                SyncLock Me
+                    If Not cbServiceRunning Then Exit Sub
+                    loResponse = New Response(coConfiguration)
+                    If coConfiguration.SendingEnabled Then
+                        coDataAccess.Open(coConfiguration.DatabaseConnectionString)
+                        ' Only Pending rows whose TimeStart has already passed are read, in ID then
+                        ' ContactID order; SQLDate builds the date literal for the configured
+                        ' provider.
+                        loData = coDataAccess.Execute("SELECT ID, ContactID, TimeStart, Retry FROM XMLResponseQueue " & "WHERE ResponseStatus = 'Pending' AND TimeStart < " & coUtility.SQLDate(Now) & " ORDER BY ID, ContactID").Tables(0)
+                        For Each loRow In loData.Rows
+                            ' A Retry value equal to Retries is still sent. Rows above the limit stay
+                            ' Pending and are read again on every pass.
+                            If loRow("Retry") <= coConfiguration.Retries Then
+                                ' Marked Sending before processing so the next pass, which reads only
+                                ' Pending rows, does not pick it up again.
+                                coDataAccess.Execute("UPDATE XMLResponseQueue SET ResponseStatus = 'Sending' WHERE ID = " & loRow("ID") & " AND ContactID = " & loRow("ContactID"))
+                                loResponse.Process(CStr(loRow("ID")), CStr(loRow("ContactID")))
+                            End If
+                        Next loRow
+                        coDataAccess.Close()
+                        loData.Dispose()
+                    End If
+                    loResponse = Nothing
+                    ' Monitor.Wait takes milliseconds, so Interval is in milliseconds. It gives up the
+                    ' lock while it waits, so a stop need not wait out the pause.
+                    Monitor.Wait(Me, CInt(coConfiguration.Interval))
+                End SyncLock
             Loop
         Catch ex As Exception
             coUtility.WriteToEventLog("Main Processing Loop error:" & ControlChars.CrLf & ControlChars.CrLf & ex.ToString(), System.Diagnostics.EventLogEntryType.Error)

@@ -67,7 +67,7 @@ Partial Public Class Service1
         '
         'Sender Service
         '
-        Me.ServiceName = "Service1"
+        Me.ServiceName = "FACConsoleSenderService"
         CType(Me.SenderServiceTimer, System.ComponentModel.ISupportInitialize).EndInit()
 
     End Sub

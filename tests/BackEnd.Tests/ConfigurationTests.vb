@@ -27,4 +27,19 @@ Public Class ConfigurationTests
         End Try
     End Sub
 
+    ' Each service logs under the name that its installer gives it.
+    <Theory, InlineData("ResponseService.exe", "FACConsoleResponseService"), InlineData("SenderService.exe", "FACConsoleSenderService")>
+    Public Sub ServiceEndsWhenTheDatabaseIsUnreachable(ByVal psExe As String, ByVal psServiceName As String)
+        Dim lsFolder As String = NewFolder()
+        For Each lsFile As String In Directory.GetFiles(OutputFolder)
+            File.Copy(lsFile, Path.Combine(lsFolder, Path.GetFileName(lsFile)))
+        Next
+        File.WriteAllText(Path.Combine(lsFolder, "config.xml"), File.ReadAllText(Path.Combine(lsFolder, "config.xml")).Replace("Port=5432", "Port=1"))
+        Dim liLogged As Integer = EventLogEntries().Count(Function(e) e.Contains("Source: " & psServiceName))
+        Using loService As New MonoService(Path.Combine(lsFolder, psExe))
+            Assert.True(WaitFor(Function() EventLogEntries().Count(Function(e) e.Contains("Source: " & psServiceName) And e.Contains("Unable to connect to FAC Console database.")) > liLogged, 30))
+            Assert.True(WaitFor(Function() loService.Running() Is Nothing, 30))
+        End Using
+    End Sub
+
 End Class
