@@ -151,16 +151,23 @@ Public Class ResponseServiceTests
     End Sub
 
     <Fact>
-    Public Sub ServiceEndsWhenTheDatabaseIsUnreachable()
-        Dim lsFolder As String = NewFolder()
-        For Each lsFile As String In Directory.GetFiles(OutputFolder)
-            File.Copy(lsFile, Path.Combine(lsFolder, Path.GetFileName(lsFile)))
-        Next
-        File.WriteAllText(Path.Combine(lsFolder, "config.xml"), File.ReadAllText(Path.Combine(lsFolder, "config.xml")).Replace("Port=5432", "Port=1"))
-        Using loService As New MonoService(Path.Combine(lsFolder, "ResponseService.exe"))
-            Assert.True(WaitFor(Function() EventLogEntries().Any(Function(e) e.Contains("Source: ResponseService") And e.Contains("Unable to connect to FAC Console database.")), 30))
+    Public Sub StopWaitsForTheCaseInHand()
+        ' An extranet that takes the request and answers only when the test closes the connection.
+        Dim loExtranet As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        loExtranet.Start()
+        QueueCase("http://127.0.0.1:" & CType(loExtranet.LocalEndpoint, Net.IPEndPoint).Port & "/", psStatus:="Pending")
+        Using loService As New MonoService(Path.Combine(OutputFolder, "ResponseService.exe"))
+            Assert.True(WaitFor(Function() loExtranet.Pending(), 40))
+            Using loConnection As Net.Sockets.TcpClient = loExtranet.AcceptTcpClient()
+                loService.Stop()
+                Threading.Thread.Sleep(2000)
+                Assert.NotNull(loService.Running())
+            End Using
             Assert.True(WaitFor(Function() loService.Running() Is Nothing, 30))
         End Using
+        loExtranet.Stop()
+        Assert.Equal("Pending", QueueRow()("ResponseStatus"))
+        Assert.Equal("Unable to connect to reinsurer. - Retry 1 of 3", QueueRow()("ErrorMessage"))
     End Sub
 
 End Class
