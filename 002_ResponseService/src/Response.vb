@@ -305,8 +305,8 @@ Public Class Response
         ldNext = ldNow.AddMilliseconds(coConfiguration.Interval)
 
         ' Specify the start and stop times of the processing interval
-        ldStart = CDate(Format(ldNow, "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00")
-        ldStop = CDate(Format(ldNow, "MM-dd-yyyy") & " " & coConfiguration.StopTime.ToString.PadLeft(2, "0"c) & ":00:00")
+        ldStart = Date.Parse(Format(ldNext, "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00", CultureInfo.InvariantCulture)
+        ldStop = Date.Parse(Format(ldNext, "MM-dd-yyyy") & " " & coConfiguration.StopTime.ToString.PadLeft(2, "0"c) & ":00:00", CultureInfo.InvariantCulture)
 
         ' If the next date and time are out of the processing interval...
         Select Case ldNext.DayOfWeek
@@ -314,28 +314,28 @@ Public Class Response
                 ' If the next service time is before the start time, use the start time today
                 If ldNext < ldStart Then
                     ' Specify the start time
-                    ldNext = CDate(Format(ldNext, "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00")
+                    ldNext = Date.Parse(Format(ldNext, "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00", CultureInfo.InvariantCulture)
                 ElseIf ldNext > ldStop Then
                     ' The next service time is after the stop time, use the start time on the next working day
-                    ldNext = CDate(Format(ldNext.AddDays(3), "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00")
+                    ldNext = Date.Parse(Format(ldNext.AddDays(3), "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00", CultureInfo.InvariantCulture)
                 End If
 
             Case DayOfWeek.Saturday
                 ' Requests will not be processed on weekends
-                ldNext = CDate(Format(ldNext.AddDays(2), "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00")
+                ldNext = Date.Parse(Format(ldNext.AddDays(2), "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00", CultureInfo.InvariantCulture)
 
             Case DayOfWeek.Sunday
                 ' Requests will not be processed on weekends
-                ldNext = CDate(Format(ldNext.AddDays(1), "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00")
+                ldNext = Date.Parse(Format(ldNext.AddDays(1), "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00", CultureInfo.InvariantCulture)
 
             Case Else
                 ' If the next service time is before the start time, use the start time today
                 If ldNext < ldStart Then
                     ' Specify the start time
-                    ldNext = CDate(Format(ldNext, "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00")
+                    ldNext = Date.Parse(Format(ldNext, "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00", CultureInfo.InvariantCulture)
                 ElseIf ldNext > ldStop Then
                     ' Specify the start time on the next day
-                    ldNext = CDate(Format(ldNext.AddDays(1), "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00")
+                    ldNext = Date.Parse(Format(ldNext.AddDays(1), "MM-dd-yyyy") & " " & coConfiguration.StartTime.ToString.PadLeft(2, "0"c) & ":00:00", CultureInfo.InvariantCulture)
                 End If
 
         End Select

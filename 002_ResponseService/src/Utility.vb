@@ -71,22 +71,23 @@ Public Class Utility
     ''' <param name="psValue">Date to format</param>
     ''' <returns>String in the format based upon database from system data value.</returns>
     Public Function SQLDate(ByVal psValue As Date) As String
+        ' The date text is month, day, year and an AM/PM hour, as the mask expects, whatever the
+        ' current culture.
+        Dim lsValue As String = psValue.ToString("MM/dd/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture)
         If coConfiguration.DatabaseProvider = Provider.Oracle Then 'Oracle
-            ' The date text comes from CType and follows the current culture, while the mask
-            ' expects month, day, year and an AM/PM hour.
-            Return "to_date('" & CType(psValue, String) & "', 'MM/DD/YYYY HH:MI:SS AM')"
+            Return "to_date('" & lsValue & "', 'MM/DD/YYYY HH:MI:SS AM')"
         ElseIf coConfiguration.DatabaseProvider = Provider.SqlServer Then 'Ms SQL
-            Return "'" & CType(psValue, String) & "'"
+            Return "'" & lsValue & "'"
         Else
             ' With no known provider, the OLE DB provider name in the upper-cased connection
             ' string decides the literal form.
             If coConfiguration.DatabaseConnectionString.ToUpper.IndexOf("MSDAORA") > 0 Then
-                Return "to_date('" & CType(psValue, String) & "', 'MM/DD/YYYY HH:MI:SS AM')"
+                Return "to_date('" & lsValue & "', 'MM/DD/YYYY HH:MI:SS AM')"
             ElseIf coConfiguration.DatabaseConnectionString.ToUpper.IndexOf("SQLOLEDB") > 0 Then
-                Return "'" & CType(psValue, String) & "'"
+                Return "'" & lsValue & "'"
             Else
                 ' Any other provider gets #-delimited date literals.
-                Return "#" & CType(psValue, String) & "#"  'Access probably, or something else.
+                Return "#" & lsValue & "#"  'Access probably, or something else.
             End If
         End If
     End Function

@@ -155,10 +155,9 @@ Public Class Configuration
 
         loSchedDate = Now
 
-        ' CDate parses with the current culture, so this month/day/year string relies on that
-        ' order. Only the hour is compared, so a StartTime of "14:30" makes cases due from 14:00
-        ' to 14:59.
-        loSchedDate = CDate(loSchedDate.Month & "/" & loSchedDate.Day & "/" & loSchedDate.Year & " " & StartTime)
+        ' The month/day/year string is parsed in that order whatever the current culture. Only
+        ' the hour is compared, so a StartTime of "14:30" makes cases due from 14:00 to 14:59.
+        loSchedDate = Date.Parse(loSchedDate.Month & "/" & loSchedDate.Day & "/" & loSchedDate.Year & " " & StartTime, Globalization.CultureInfo.InvariantCulture)
 
         If loSchedDate.Hour = Now.Hour Then
             Return True

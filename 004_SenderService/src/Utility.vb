@@ -94,24 +94,26 @@ Public Class Utility
         'This function is like CleanDbDate, but meant to convert a value into
         'date format ODBC recognizes
 
+        ' The date is written month/day/year with AM/PM, as the Oracle mask expects, whatever the
+        ' current culture.
+        Dim lsValue As String = psValue.ToString("MM/dd/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture)
+
         If coConfiguration.DatabaseProvider = Provider.Oracle Then
-            ' The date is rendered with the current culture's format. The Oracle mask matches only
-            ' when that culture writes month/day/year with AM/PM.
-            Return "to_date('" & psValue & "', 'MM/DD/YYYY HH:MI:SS AM')"
+            Return "to_date('" & lsValue & "', 'MM/DD/YYYY HH:MI:SS AM')"
         ElseIf coConfiguration.DatabaseProvider = Provider.SqlServer Then
-            Return "'" & psValue & "'"
+            Return "'" & lsValue & "'"
         Else
             ' When the provider is neither Oracle nor SQL Server, the OLE DB provider named in the
             ' connection string decides the format.
             If coConfiguration.DatabaseConnectionString.ToUpper.IndexOf("MSDAORA") > 0 Then
-                Return "to_date('" & psValue & "', 'MM/DD/YYYY HH:MI:SS AM')"
+                Return "to_date('" & lsValue & "', 'MM/DD/YYYY HH:MI:SS AM')"
             ElseIf coConfiguration.DatabaseConnectionString.ToUpper.IndexOf("SQLOLEDB") > 0 Then
-                Return "'" & psValue & "'"
+                Return "'" & lsValue & "'"
             End If
         End If
 
         ' The #...# literal form is used when no provider is recognized.
-        Return "#" & psValue & "#"
+        Return "#" & lsValue & "#"
 
     End Function
 

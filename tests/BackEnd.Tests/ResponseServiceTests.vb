@@ -90,10 +90,11 @@ Public Class ResponseServiceTests
         Assert.True(IsDBNull(loDeclined("FinalRateID")))
     End Sub
 
-    <Fact>
-    Public Sub NoConnectionRetriesInsideWorkingHoursThenFails()
+    <Theory, InlineData("en-US"), InlineData("sv-SE")>
+    Public Sub NoConnectionRetriesInsideWorkingHoursThenFails(ByVal psCulture As String)
         QueueCase("http://127.0.0.1:" & FreePort() & "/")
-        Process()
+        ' The dates written to the database do not depend on the machine's culture.
+        InCulture(psCulture, AddressOf Process)
         Dim loQueue As DataRow = QueueRow()
         Assert.Equal("Pending", loQueue("ResponseStatus"))
         Assert.Equal(1, loQueue("Retry"))

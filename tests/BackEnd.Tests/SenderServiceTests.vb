@@ -84,6 +84,15 @@ Public Class SenderServiceTests
     End Sub
 
     <Fact>
+    Public Sub CasesAreDueInTheStartHourWhateverTheCulture()
+        TestDatabase.SetConfig("SenderApp_StartTime", Nothing, Now.ToString("HH") & ":30")
+        Dim loConfiguration As New SenderConfiguration()
+        loConfiguration.Load()
+        ' ar-SA writes dates day first, in the Um al-Qura calendar.
+        InCulture("ar-SA", Sub() Assert.True(loConfiguration.SendCases()))
+    End Sub
+
+    <Fact>
     Public Sub ServiceReportsFailuresInTheReportHourAndSendsNothingWhenDisabled()
         TestDatabase.SetConfig("SendingEnabled", 0)
         TestDatabase.SetConfig("SenderApp_ReportSendTime", Now.Hour)

@@ -34,6 +34,17 @@ Public Module TestProcesses
         Return Directory.GetFiles(EventLogFolder(), "*.log", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)).ToArray()
     End Function
 
+    ''' <summary>Runs the action with the thread's culture set to the one named.</summary>
+    Public Sub InCulture(ByVal psCulture As String, ByVal poAction As Action)
+        Dim loCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(psCulture)
+            poAction()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = loCulture
+        End Try
+    End Sub
+
     Public Function WaitFor(ByVal poCondition As Func(Of Boolean), ByVal piSeconds As Integer) As Boolean
         Dim ldUntil As Date = Now.AddSeconds(piSeconds)
         Do Until poCondition()
