@@ -692,10 +692,10 @@ Public Class Response
                     ' Get the flat extra code
                     loSecondaryDataTable = coDataAccess.Execute("SELECT FlatExtraCode FROM FlatExtraRef WHERE Abbreviation = '" & lsFlatExtraPT.Replace("'", "''") & "'").Tables(0)
                     If loSecondaryDataTable.Rows.Count <= 0 Then
-                        lsFlatExtraPT = ""
+                        lsFlatExtraPT = "Null"
                     Else
                         If coUtility.CleanDBNull(loSecondaryDataTable.Rows(0).Item("FlatExtraCode")) = "" Then
-                            lsFlatExtraPT = ""
+                            lsFlatExtraPT = "Null"
                         Else
                             lsFlatExtraPT = CStr(loSecondaryDataTable.Rows(0).Item("FlatExtraCode"))
                         End If

@@ -53,7 +53,8 @@ Public Class ResponseServiceTests
             StoreReply(loExtranet, "55102",
                 Coverage("1", "24", "<ApprovedAmt>200000</ApprovedAmt><ReinsurerComments>Approved at table D.</ReinsurerComments><PermTableRating Percent=""150"">Table D</PermTableRating>" &
                     "<FlatExtra><FlatExtraPT>PT</FlatExtraPT><FlatExtraYears>5</FlatExtraYears><FlatAmount>2.5</FlatAmount></FlatExtra>") &
-                Coverage("2", "35", "<ApprovedAmt></ApprovedAmt><ReinsurerComments>Declined.</ReinsurerComments><PermTableRating Percent=""""></PermTableRating>"))
+                Coverage("2", "35", "<ApprovedAmt></ApprovedAmt><ReinsurerComments>Declined.</ReinsurerComments><PermTableRating Percent=""""></PermTableRating>" &
+                    "<FlatExtra><FlatExtraPT>XX</FlatExtraPT><FlatExtraYears>2</FlatExtraYears><FlatAmount>1</FlatAmount></FlatExtra>"))
             Process()
         End Using
 
@@ -88,6 +89,9 @@ Public Class ResponseServiceTests
         Assert.Equal(35, loDeclined("ReinsurerStatusCode"))
         Assert.Equal("Declined.", loDeclined("ReinsurerComments"))
         Assert.True(IsDBNull(loDeclined("FinalRateID")))
+        ' XX is no abbreviation in FlatExtraRef: the flat extra is kept without a code.
+        Assert.True(IsDBNull(loDeclined("FinalFlatExtraCode")))
+        Assert.Equal(1D, loDeclined("FinalFlatExtraAmt"))
     End Sub
 
     <Theory, InlineData("en-US"), InlineData("sv-SE")>
