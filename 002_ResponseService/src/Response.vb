@@ -126,6 +126,7 @@ Public Class Response
         Catch loException As Exception
 
             coUtility.WriteToEventLog("Process error:" & ControlChars.CrLf & ControlChars.CrLf & loException.ToString(), EventLogEntryType.Error)
+            coDataAccess.Close()
 
         End Try
 
@@ -209,7 +210,7 @@ Public Class Response
             ' Create the request
             loRequest = CType(WebRequest.Create(psSiteAddress), HttpWebRequest)
             loRequest.Method = "POST"
-            loRequest.ContentType = "multipart/form-data, boundary=FACResponseRequest"
+            loRequest.ContentType = "multipart/form-data; boundary=FACResponseRequest"
             loRequest.Headers.Add("Authorization: Basic " + ToBase64String(Encoding.ASCII.GetBytes(psUsername & ":" & psPassword)))
             loRequest.Timeout = 3600000
             loRequest.ContentLength = ContentLength
@@ -242,7 +243,7 @@ Public Class Response
 
             ' Get the response stream associated with the response. 
             ' Pipes the response text stream of data into the StreamReader
-            loReader = New StreamReader(loResponse.GetResponseStream(), System.Text.Encoding.ASCII)
+            loReader = New StreamReader(loResponse.GetResponseStream(), System.Text.Encoding.UTF8)
 
             ' Read the XML from the web response
             lsLine = loReader.ReadToEnd()

@@ -174,6 +174,7 @@ Public Class Configuration
             Throw New Exception("Unable to connect to FAC Console database.")
         End If
 
+        loDataAccess.Close()
         loDataAccess = Nothing
 
     End Sub

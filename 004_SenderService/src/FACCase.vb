@@ -258,7 +258,7 @@ Public Class FACCase
             Dim lsResults As String = loReader.ReadToEnd()
             loReader.Close()
 
-            If lsResults.Substring(0, 7).ToUpper <> "SUCCESS" Then
+            If Not lsResults.ToUpper.StartsWith("SUCCESS") Then
                 Throw New Exception(lsResults.Trim)
             End If
 
