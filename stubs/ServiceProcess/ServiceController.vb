@@ -54,6 +54,9 @@ Namespace System.ServiceProcess
                 loProcess.WaitForExit()
                 If loProcess.ExitCode <> 0 Then Throw New InvalidOperationException("Cannot start service " & csServiceName & ".")
             End Using
+            ' mono-service writes the lock file before it loads the exe, and one that it cannot run as
+            ' a service ends within moments: until then the start is pending, not Running.
+            Threading.Thread.Sleep(2000)
         End Sub
 
         Public Sub [Stop]()
