@@ -33,7 +33,7 @@ Partial Public Class Form1
 
     <STAThread()> _
     Public Shared Sub Main()
-        Dim result As New Form1
+        Dim oForm1 As New Form1
         ' Run is given no form, so closing Form1 does not end the message loop. Only EndProgram
         ' ends the process.
         System.Windows.Forms.Application.Run()
@@ -43,7 +43,7 @@ Partial Public Class Form1
     Private Sub InitializeNotifyIcon()
 
         Dim oServices() As ServiceController
-        Dim poContextMenu As ContextMenu
+        Dim oContextMenu As ContextMenu
         Dim blnFoundResponseService As Boolean = False
 
         Try
@@ -60,9 +60,9 @@ Partial Public Class Form1
             MenuItems(2) = New MenuItem("-")
             MenuItems(3) = New MenuItem("Exit", New System.EventHandler(AddressOf Me.ExitProgram))
 
-            poContextMenu = New ContextMenu(MenuItems)
+            oContextMenu = New ContextMenu(MenuItems)
 
-            NotifyIcon.ContextMenu = poContextMenu
+            NotifyIcon.ContextMenu = oContextMenu
 
             blnFoundResponseService = False
             oServices = ServiceProcess.ServiceController.GetServices()

@@ -129,7 +129,7 @@ Public Class DataAccess
     ''' <remarks>Automatically detects whether to use DataAdapter.Fill() or Command.ExecuteNonQuery() based upon the type of query that is being executed.</remarks>
     Public Function Execute(ByVal psSQL As String) As DataSet
         ' Initialize data components
-        InitalizeDataComponents()
+        InitializeDataComponents()
 
         ' Instantiate a new dataset
         Dim loDataSet As DataSet = New DataSet
@@ -181,7 +181,7 @@ Public Class DataAccess
         Dim lbRetVal As Boolean = False
 
         ' Initialize data components
-        InitalizeDataComponents()
+        InitializeDataComponents()
 
         ' Begin the transaction
         coDbTransaction = coDbConnection.BeginTransaction()
@@ -228,7 +228,7 @@ Public Class DataAccess
 #Region "Private Methods"
 
     ''' <summary>Initialize DataCommand and DataAdapter based upon current provider.</summary>
-    Private Sub InitalizeDataComponents()
+    Private Sub InitializeDataComponents()
         ' Instantiate component objects
         Select Case ceProvider
             Case Provider.OleDb

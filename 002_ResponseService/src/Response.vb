@@ -156,7 +156,7 @@ Public Class Response
                                   ByVal psProxyAddress As String, _
                                   ByVal psProxyUsername As String, _
                                   ByVal psProxyPassword As String, _
-                                  ByVal psResponseXML As String) As String
+                                  ByVal psRequestXML As String) As String
 
         Dim loRequest As HttpWebRequest
         Dim loResponse As HttpWebResponse
@@ -181,12 +181,12 @@ Public Class Response
             ReDim loBuffer(3)
 
             loBuffer(0) = "--FACResponseRequest" & ControlChars.CrLf & _
-                          "Content-Disposition: form-data; name=""file" & (liCount + 1).ToString & """; filename=""" & psResponseXML & """" & ControlChars.CrLf & _
+                          "Content-Disposition: form-data; name=""file" & (liCount + 1).ToString & """; filename=""" & psRequestXML & """" & ControlChars.CrLf & _
                           "Content-Type: application/octet-stream" & ControlChars.CrLf & _
                           ControlChars.CrLf
-            loBuffer(1) = psResponseXML
+            loBuffer(1) = psRequestXML
             loBuffer(2) = ControlChars.CrLf
-            loBuffer(3) = loBuffer(0).Length + psResponseXML.Length + loBuffer(2).Length
+            loBuffer(3) = loBuffer(0).Length + psRequestXML.Length + loBuffer(2).Length
 
             ' Add buffer to request array
             loRequestArray(0) = loBuffer.Clone
@@ -412,7 +412,7 @@ Public Class Response
 
     End Sub
 
-    Private Sub ProcessResponseXML(ByVal psCaseID As String, ByVal psContactID As String, ByVal poResponseResponseXML As XmlDocument)
+    Private Sub ProcessResponseXML(ByVal psCaseID As String, ByVal psContactID As String, ByVal poResponseXML As XmlDocument)
 
         Dim liCount As Integer
         Dim lbComplete() As Boolean
@@ -438,14 +438,14 @@ Public Class Response
         Dim lsFullName As String
         Dim lsReinsurerCoverageStatus As String
         Dim lsReinsurerStatusCode As String
-        Dim lsReinsurerCoverageStatusID As String
+        Dim lsReinsurerRoleName As String
         Dim lsReinsurerComments As String
         Dim lsMessage As String
         Dim lsLifeParticipantKey As String
         Dim lsPartyKey As String
         Dim lsPolicyNumber As String
         Dim ldAsOfDateTime As DateTime
-        Dim lsReinsurerCoverageKey As String
+        Dim lsReinsurerRoleCode As String
         Dim lsTransType As String
         Dim lsRequestID As String
         Dim lsReinsuranceAmt As String
@@ -455,27 +455,27 @@ Public Class Response
         Dim lsStatusCode As String
         Dim ldResponseDateTime As Date
         Dim lsTransRefGUID As String
-        Dim lsReinsurerNameType As String
+        Dim lsReinsurerName As String
         Dim lsTransResult As String
-        Dim dStringDictList As Collection
+        Dim loStatusNames As Collection
         Dim lsFactor As String
 
 
         Try
 
             ' Map of reinsurer coverage status codes to status names
-            dStringDictList = New Collection()
-            dStringDictList.Add("Not Taken", "7")
-            dStringDictList.Add("Processing", "22")
-            dStringDictList.Add("Approved", "24")
-            dStringDictList.Add("Declined", "35")
+            loStatusNames = New Collection()
+            loStatusNames.Add("Not Taken", "7")
+            loStatusNames.Add("Processing", "22")
+            loStatusNames.Add("Approved", "24")
+            loStatusNames.Add("Declined", "35")
 
             lsMessage = ""
 
-            lsReinsurerNameType = poResponseResponseXML.SelectSingleNode("/TXLife/UserAuthRequest/VendorApp/VendorName").InnerText
-            lsTransRefGUID = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/TransRefGUID").InnerText
-            lsTransType = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/TransType").InnerText
-            lsTransResult = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/TransType/@tc").Value
+            lsReinsurerName = poResponseXML.SelectSingleNode("/TXLife/UserAuthRequest/VendorApp/VendorName").InnerText
+            lsTransRefGUID = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/TransRefGUID").InnerText
+            lsTransType = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/TransType").InnerText
+            lsTransResult = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/TransType/@tc").Value
 
 
             If lsTransResult.Trim() = "0" Or lsTransResult.Trim() = "" Then
@@ -484,15 +484,15 @@ Public Class Response
                 Exit Sub
             End If
 
-            lsPolicyNumber = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/PolNumber").InnerText
+            lsPolicyNumber = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/PolNumber").InnerText
             ' get the as of date and time:
-            ldAsOfDateTime = CDate(poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/AsOfDate").InnerText & " " & poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/AsOfTime").InnerText)
+            ldAsOfDateTime = CDate(poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/AsOfDate").InnerText & " " & poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/AsOfTime").InnerText)
 
             ' The time coming back is in GMT, convert it to local time
             ldAsOfDateTime = ldAsOfDateTime.ToLocalTime
 
             ' Setup an array to hold the status of each coverage on the reinsurer's response
-            ReDim lbComplete(poResponseResponseXML.SelectNodes("/TXLife/TXLifeResponse/OLife/Holding/Policy/Life/Coverage").Count - 1)
+            ReDim lbComplete(poResponseXML.SelectNodes("/TXLife/TXLifeResponse/OLife/Holding/Policy/Life/Coverage").Count - 1)
 
             ' Assume that each coverage is not complete
             For liCount = 0 To lbComplete.Length - 1
@@ -501,7 +501,7 @@ Public Class Response
 
             liCount = 0
 
-            For Each loCoverageElement In poResponseResponseXML.SelectNodes("/TXLife/TXLifeResponse/OLife/Holding/Policy/Life/Coverage")
+            For Each loCoverageElement In poResponseXML.SelectNodes("/TXLife/TXLifeResponse/OLife/Holding/Policy/Life/Coverage")
 
                 lsCoverageKey = loCoverageElement.SelectSingleNode("CoverageKey").InnerText
                 lsCurrentAmt = loCoverageElement.SelectSingleNode("CurrentAmt").InnerText
@@ -511,14 +511,14 @@ Public Class Response
                 loReinsurer = CType(loCoverageElement.SelectSingleNode("LifeParticipant[LifeParticipantRoleCode/@tc='1']"), XmlElement)
 
                 lsLifeParticipantKey = loReinsurer.SelectSingleNode("@PartyID").Value
-                lsPartyKey = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/PartyKey").InnerText
-                lsFirstName = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/Person/FirstName").InnerText
-                lsSurName = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/Person/LastName").InnerText
-                lsTINDIN = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/GovtID").InnerText
-                lsFullName = poResponseResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/FullName").InnerText
+                lsPartyKey = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/PartyKey").InnerText
+                lsFirstName = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/Person/FirstName").InnerText
+                lsSurName = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/Person/LastName").InnerText
+                lsTINDIN = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/GovtID").InnerText
+                lsFullName = poResponseXML.SelectSingleNode("/TXLife/TXLifeResponse/OLife/Holding/Policy/Party[@id='" & lsLifeParticipantKey & "']/FullName").InnerText
 
-                lsReinsurerCoverageStatusID = loReinsurer.SelectSingleNode("LifeParticipantRoleCode").InnerText
-                lsReinsurerCoverageKey = loReinsurer.SelectSingleNode("LifeParticipantRoleCode/@tc").Value
+                lsReinsurerRoleName = loReinsurer.SelectSingleNode("LifeParticipantRoleCode").InnerText
+                lsReinsurerRoleCode = loReinsurer.SelectSingleNode("LifeParticipantRoleCode/@tc").Value
                 lsReinsurerCoverageStatus = loReinsurer.SelectSingleNode("LifeCovStatus/@tc").Value
 
                 lsApprovedAmt = loReinsurer.SelectSingleNode("ApprovedAmt").InnerText
@@ -556,7 +556,7 @@ Public Class Response
                         Exit For
                 End Select
 
-                If Not dStringDictList(lsReinsurerCoverageStatus) = "Processing" And Not lsFactor = "" Then
+                If Not loStatusNames(lsReinsurerCoverageStatus) = "Processing" And Not lsFactor = "" Then
                     'lookup through the list of table ratings and add one if necessary:
                     'search first:
                     loDataTable = coDataAccess.Execute("SELECT * FROM Rate WHERE Factor = " & ToSQLNumber(lsFactor)).Tables(0)
@@ -643,10 +643,10 @@ Public Class Response
                 End If
 
                 ' Get the reinsurer status code for the coverage status
-                loDataTable = coDataAccess.Execute("SELECT ReinsurerStatusCode FROM ReinsurerStatusRef WHERE Name = '" & dStringDictList.Item(lsReinsurerCoverageStatus) & "'").Tables(0)
+                loDataTable = coDataAccess.Execute("SELECT ReinsurerStatusCode FROM ReinsurerStatusRef WHERE Name = '" & loStatusNames.Item(lsReinsurerCoverageStatus) & "'").Tables(0)
 
                 If loDataTable.Rows.Count <= 0 Then
-                    lsMessage = "Invalid reinsurer status value: '" & dStringDictList.Item(lsReinsurerCoverageStatus) & "' value may need to be added to the database."
+                    lsMessage = "Invalid reinsurer status value: '" & loStatusNames.Item(lsReinsurerCoverageStatus) & "' value may need to be added to the database."
                     liCount = liCount + 1
                     Exit For
                 End If
@@ -658,7 +658,7 @@ Public Class Response
                 loDataTable.Dispose()
 
                 ' Flag that the reinsurance request received an update response
-                If dStringDictList.Item(lsReinsurerCoverageStatus) = "Processing" Then
+                If loStatusNames.Item(lsReinsurerCoverageStatus) = "Processing" Then
                     coDataAccess.Execute("UPDATE Response SET StatusCode = 'Received' Where RequestID = " & lsRequestID)
                     lsMessage = "Case returned with status 'Processing'."
                     liCount = liCount + 1

@@ -117,7 +117,7 @@ Public Class ResponseService
     ''' The timer fires once, since AutoReset is False, and this handler loops until the service
     ''' stops, or until an exception, which ends the whole process.
     ''' </summary>
-    Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ResponseServiceTimer.Elapsed
+    Private Sub ResponseServiceTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ResponseServiceTimer.Elapsed
         Dim loData As DataTable
         Dim loResponse As Response
         Dim loRow As DataRow

@@ -35,16 +35,16 @@ Public Class Form1
 
         ' The form is not passed to Application.Run. The message loop keeps running until
         ' EndProgram calls Application.Exit and End, not when the form closes.
-        Dim colForm1 As New Form1
+        Dim loForm1 As New Form1
 
         Application.Run()
 
     End Sub
 
     Private Sub InitializeNotifyIcon()
-        Dim poSenderServices() As ServiceController
-        Dim pbSenderServiceFound As Boolean
-        Dim poContextMenu As ContextMenu
+        Dim loSenderServices() As ServiceController
+        Dim lbSenderServiceFound As Boolean
+        Dim loContextMenu As ContextMenu
 
         Try
 
@@ -60,15 +60,15 @@ Public Class Form1
             Me.MenuItems(1) = New MenuItem("Stop", AddressOf Me.StopService)
             Me.MenuItems(2) = New MenuItem("-")
             Me.MenuItems(3) = New MenuItem("Exit", AddressOf ExitProgram)
-            poContextMenu = New ContextMenu(Me.MenuItems)
-            NotifyIcon.ContextMenu = poContextMenu
+            loContextMenu = New ContextMenu(Me.MenuItems)
+            NotifyIcon.ContextMenu = loContextMenu
 
             'Locate the sender service
-            pbSenderServiceFound = False
-            poSenderServices = ServiceController.GetServices
+            lbSenderServiceFound = False
+            loSenderServices = ServiceController.GetServices
             ' The loop variable is the SenderService field itself. After Exit For it holds the
             ' matched controller, which the start, stop and double-click handlers then use.
-            For Each Me.SenderService In poSenderServices
+            For Each Me.SenderService In loSenderServices
                 ' The service name is matched after trimming and uppercasing, so case and
                 ' surrounding spaces do not matter.
                 If Me.SenderService.ServiceName.Trim.ToUpper = "FACCONSOLESENDERSERVICE" Then
@@ -81,12 +81,12 @@ Public Class Form1
                         Me.NotifyIcon.ContextMenu.MenuItems(0).Enabled = True
                         Me.NotifyIcon.ContextMenu.MenuItems(1).Enabled = False
                     End If
-                    pbSenderServiceFound = True
+                    lbSenderServiceFound = True
                     Exit For
                 End If
             Next
 
-            If pbSenderServiceFound = False Then
+            If lbSenderServiceFound = False Then
                 'End program if service was not located
                 WriteToEventLog("Unable to locate FAC Console Sender Service.", EventLogEntryType.Error)
                 MessageBox.Show("Unable to locate FAC Console Sender Service.  Exiting program.")
@@ -127,15 +127,15 @@ Public Class Form1
     Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
         Me.Timer1.Enabled = False
 
-        Dim poSenderServices() As ServiceController
-        Dim pbSenderServiceFound As Boolean
+        Dim loSenderServices() As ServiceController
+        Dim lbSenderServiceFound As Boolean
 
         Try
-            pbSenderServiceFound = False
+            lbSenderServiceFound = False
             ' Each tick fetches new controllers, so the status is current rather than a cached
             ' value.
-            poSenderServices = ServiceController.GetServices
-            For Each Me.SenderService In poSenderServices
+            loSenderServices = ServiceController.GetServices
+            For Each Me.SenderService In loSenderServices
                 If Me.SenderService.ServiceName.Trim.ToUpper = "FACCONSOLESENDERSERVICE" Then
                     'Set the context menu item
                     If Me.SenderService.Status.ToString.Trim.ToUpper = "RUNNING" Then
@@ -146,20 +146,20 @@ Public Class Form1
                         Me.NotifyIcon.ContextMenu.MenuItems(1).Enabled = False
                     End If
 
-                    pbSenderServiceFound = True
+                    lbSenderServiceFound = True
                     Exit For
                 End If
             Next
 
             'End program if service is not located
-            If pbSenderServiceFound = False Then
+            If lbSenderServiceFound = False Then
                 WriteToEventLog("Unable to locate FAC Console Sender Service.", EventLogEntryType.Error)
                 MessageBox.Show("Unable to locate FAC Console Sender Service.  Exiting program.")
                 EndProgram()
             End If
 
             'Display icon with 6 second animation effect
-            If pbSenderServiceFound = True Then
+            If lbSenderServiceFound = True Then
                 If Me.SenderService.Status.ToString.Trim.ToUpper = "RUNNING" Then
                     ' The tooltip text is the only animation state. It cycles through six strings,
                     ' one per 1000 ms tick, so a full cycle takes 6 seconds. Changing any string
@@ -264,21 +264,21 @@ Public Class Form1
 
         Try
             Dim oEventLog As New EventLog
-            Dim psEventLogName As String = "FAC Console"
-            Dim psSource As String = "Sender Service FE"
+            Dim lsEventLogName As String = "FAC Console"
+            Dim lsSource As String = "Sender Service FE"
 
             ' If the source is registered to a different log, it is deleted and re-registered
             ' under "FAC Console". Creating a source needs administrator rights, and any failure
             ' here is swallowed.
-            If EventLog.SourceExists(psSource) = True Then
-                If EventLog.LogNameFromSourceName(psSource, oEventLog.MachineName) <> psEventLogName Then
-                    EventLog.DeleteEventSource(psSource)
-                    EventLog.CreateEventSource(psSource, psEventLogName)
+            If EventLog.SourceExists(lsSource) = True Then
+                If EventLog.LogNameFromSourceName(lsSource, oEventLog.MachineName) <> lsEventLogName Then
+                    EventLog.DeleteEventSource(lsSource)
+                    EventLog.CreateEventSource(lsSource, lsEventLogName)
                 End If
             Else
-                EventLog.CreateEventSource(psSource, psEventLogName)
+                EventLog.CreateEventSource(lsSource, lsEventLogName)
             End If
-            EventLog.WriteEntry(psSource, psMessage, poEntryType)
+            EventLog.WriteEntry(lsSource, psMessage, poEntryType)
 
         Catch ex As Exception
             'In the event we are unable to write to the event log, fail gracefully as there is nothing the user can do

@@ -24,28 +24,28 @@ Public Class Configuration
 
 
 
-        Dim lcPath As String
-        Dim lcConfigFile As XmlDocument
-        Dim lcDataAccess As DataAccess
-        Dim laDataTable As DataTable
+        Dim lsPath As String
+        Dim loConfigFile As XmlDocument
+        Dim loDataAccess As DataAccess
+        Dim loDataTable As DataTable
 
 
         ' Strips the file name from the assembly path, so "C:\Svc\Sender.exe" gives "C:\Svc" and
         ' config.xml is read from beside the executable.
-        lcPath = [Assembly].GetExecutingAssembly.Location
-        lcPath = lcPath.Substring(0, lcPath.LastIndexOf(IO.Path.DirectorySeparatorChar))
+        lsPath = [Assembly].GetExecutingAssembly.Location
+        lsPath = lsPath.Substring(0, lsPath.LastIndexOf(IO.Path.DirectorySeparatorChar))
 
-        lcConfigFile = New XmlDocument
-        lcConfigFile.Load(lcPath & "\config.xml")
+        loConfigFile = New XmlDocument
+        loConfigFile.Load(lsPath & "\config.xml")
 
-        DatabaseConnectionString = lcConfigFile.SelectSingleNode("/Application/Database/Connection[@id='FAC']").InnerText().Trim
+        DatabaseConnectionString = loConfigFile.SelectSingleNode("/Application/Database/Connection[@id='FAC']").InnerText().Trim
 
         ' A missing provider attribute and any unrecognised value both fall back to OleDb. The
         ' match ignores case.
-        If lcConfigFile.SelectSingleNode("/Application/Database/Connection[@id='FAC']/@provider") Is Nothing Then
+        If loConfigFile.SelectSingleNode("/Application/Database/Connection[@id='FAC']/@provider") Is Nothing Then
             DatabaseProvider = Provider.OleDb
         Else
-            Select Case lcConfigFile.SelectSingleNode("/Application/Database/Connection[@id='FAC']/@provider").InnerText().Trim.ToUpper
+            Select Case loConfigFile.SelectSingleNode("/Application/Database/Connection[@id='FAC']/@provider").InnerText().Trim.ToUpper
                 Case "ORACLE"
                     DatabaseProvider = Provider.Oracle
                 Case "SQLSERVER"
@@ -55,55 +55,55 @@ Public Class Configuration
             End Select
         End If
 
-        lcConfigFile = Nothing
+        loConfigFile = Nothing
 
         ' Runs after DatabaseProvider is set so the test uses the right driver. It throws, so no
         ' settings are read from an unreachable database.
         Check()
 
         'Get the additional info from the database
-        lcDataAccess = New DataAccess(DatabaseProvider)
-        lcDataAccess.Open(DatabaseConnectionString)
+        loDataAccess = New DataAccess(DatabaseProvider)
+        loDataAccess.Open(DatabaseConnectionString)
         ' Each lookup reads Rows(0), so a missing ConfigKey row throws and stops the load.
-        laDataTable = lcDataAccess.Execute("SELECT TextValue FROM ConfigInfo WHERE ConfigKey = '" & "Email" & "'").Tables(0)
-        EmailServer = coUtility.CleanDBNull(laDataTable.Rows(0).Item("TextValue"))
-        laDataTable = Nothing
+        loDataTable = loDataAccess.Execute("SELECT TextValue FROM ConfigInfo WHERE ConfigKey = 'Email'").Tables(0)
+        EmailServer = coUtility.CleanDBNull(loDataTable.Rows(0).Item("TextValue"))
+        loDataTable = Nothing
 
-        laDataTable = lcDataAccess.Execute("SELECT LongValue FROM ConfigInfo WHERE ConfigKey = '" & "SendingEnabled" & "'").Tables(0)
+        loDataTable = loDataAccess.Execute("SELECT LongValue FROM ConfigInfo WHERE ConfigKey = 'SendingEnabled'").Tables(0)
         ' A nonzero LongValue converts to True and zero to False.
-        SendingEnabled = laDataTable.Rows(0).Item("LongValue")
-        laDataTable = Nothing
+        SendingEnabled = loDataTable.Rows(0).Item("LongValue")
+        loDataTable = Nothing
 
-        laDataTable = lcDataAccess.Execute("SELECT TextValue FROM ConfigInfo WHERE ConfigKey = '" & "SenderApp_StartTime" & "'").Tables(0)
-        StartTime = coUtility.CleanDBNull(laDataTable.Rows(0).Item("TextValue"))
-        laDataTable = Nothing
+        loDataTable = loDataAccess.Execute("SELECT TextValue FROM ConfigInfo WHERE ConfigKey = 'SenderApp_StartTime'").Tables(0)
+        StartTime = coUtility.CleanDBNull(loDataTable.Rows(0).Item("TextValue"))
+        loDataTable = Nothing
 
         If StartTime.Trim = "" Then
-            laDataTable = lcDataAccess.Execute("SELECT LongValue FROM ConfigInfo WHERE ConfigKey = '" & "SenderApp_Interval" & "'").Tables(0)
+            loDataTable = loDataAccess.Execute("SELECT LongValue FROM ConfigInfo WHERE ConfigKey = 'SenderApp_Interval'").Tables(0)
             ' LongValue is in seconds, so 30 becomes 30000 ms.
-            Interval = laDataTable.Rows(0).Item("LongValue") * 1000
-            laDataTable.Dispose()
+            Interval = loDataTable.Rows(0).Item("LongValue") * 1000
+            loDataTable.Dispose()
         Else
             ' With a fixed start time, polling every 15 minutes still checks several times inside
             ' the scheduled hour.
             Interval = 900000
         End If
 
-        laDataTable = lcDataAccess.Execute("SELECT LongValue FROM ConfigInfo WHERE ConfigKey = '" & "SenderApp_Threads" & "'").Tables(0)
-        ThreadCount = laDataTable.Rows(0).Item("LongValue")
-        laDataTable = Nothing
+        loDataTable = loDataAccess.Execute("SELECT LongValue FROM ConfigInfo WHERE ConfigKey = 'SenderApp_Threads'").Tables(0)
+        ThreadCount = loDataTable.Rows(0).Item("LongValue")
+        loDataTable = Nothing
 
-        laDataTable = lcDataAccess.Execute("SELECT LongValue FROM ConfigInfo WHERE ConfigKey = '" & "SenderApp_ReportSendTime" & "'").Tables(0)
-        ReportSendTime = laDataTable.Rows(0).Item("LongValue")
-        laDataTable = Nothing
+        loDataTable = loDataAccess.Execute("SELECT LongValue FROM ConfigInfo WHERE ConfigKey = 'SenderApp_ReportSendTime'").Tables(0)
+        ReportSendTime = loDataTable.Rows(0).Item("LongValue")
+        loDataTable = Nothing
 
-        laDataTable = lcDataAccess.Execute("SELECT TextValue FROM ConfigInfo WHERE ConfigKey = '" & "SenderApp_ReportDate" & "'").Tables(0)
-        ReportDate = coUtility.CleanDBNull(laDataTable.Rows(0).Item("TextValue"))
+        loDataTable = loDataAccess.Execute("SELECT TextValue FROM ConfigInfo WHERE ConfigKey = 'SenderApp_ReportDate'").Tables(0)
+        ReportDate = coUtility.CleanDBNull(loDataTable.Rows(0).Item("TextValue"))
 
-        lcDataAccess.Close()
-        lcDataAccess = Nothing
-        laDataTable.Dispose()
-        laDataTable = Nothing
+        loDataAccess.Close()
+        loDataAccess = Nothing
+        loDataTable.Dispose()
+        loDataTable = Nothing
 
     End Sub
 
@@ -114,16 +114,16 @@ Public Class Configuration
     Public Sub UpdateReportTime()
         'This routine sets the date of the last report sent to the database
 
-        Dim lcDate As Date = Now.Date
-        Dim lcDataAccess As DataAccess
+        Dim ldDate As Date = Now.Date
+        Dim loDataAccess As DataAccess
 
-        lcDataAccess = New DataAccess(DatabaseProvider)
-        lcDataAccess.Open(DatabaseConnectionString)
-        lcDataAccess.Execute("UPDATE ConfigInfo SET TextValue = " & coUtility.SQLDate(lcDate) & " WHERE ConfigKey = '" & "SenderApp_ReportDate" & "'")
-        lcDataAccess.Close()
-        lcDataAccess = Nothing
+        loDataAccess = New DataAccess(DatabaseProvider)
+        loDataAccess.Open(DatabaseConnectionString)
+        loDataAccess.Execute("UPDATE ConfigInfo SET TextValue = " & coUtility.SQLDate(ldDate) & " WHERE ConfigKey = 'SenderApp_ReportDate'")
+        loDataAccess.Close()
+        loDataAccess = Nothing
 
-        ReportDate = lcDate
+        ReportDate = ldDate
         ReportsSent = True
 
     End Sub
@@ -145,7 +145,7 @@ Public Class Configuration
     End Function
 
     Public Function SendCases() As Boolean
-        Dim loSchedDate As Date
+        Dim ldSchedDate As Date
 
         ' With no start time, cases are always due and the sent flag never stays set.
         If StartTime.Trim = "" Then
@@ -153,13 +153,13 @@ Public Class Configuration
             Return True
         End If
 
-        loSchedDate = Now
+        ldSchedDate = Now
 
         ' The month/day/year string is parsed in that order whatever the current culture. Only
         ' the hour is compared, so a StartTime of "14:30" makes cases due from 14:00 to 14:59.
-        loSchedDate = Date.Parse(loSchedDate.Month & "/" & loSchedDate.Day & "/" & loSchedDate.Year & " " & StartTime, Globalization.CultureInfo.InvariantCulture)
+        ldSchedDate = Date.Parse(ldSchedDate.Month & "/" & ldSchedDate.Day & "/" & ldSchedDate.Year & " " & StartTime, Globalization.CultureInfo.InvariantCulture)
 
-        If loSchedDate.Hour = Now.Hour Then
+        If ldSchedDate.Hour = Now.Hour Then
             Return True
         Else
             CasesSent = False

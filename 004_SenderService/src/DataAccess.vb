@@ -77,7 +77,7 @@ Public Class DataAccess
     End Sub
 
 #Region "Execute a statment against the database"
-    Private Sub InitalizeDataComponents()
+    Private Sub InitializeDataComponents()
 
         Select Case ceProvider
             Case Provider.OleDb
@@ -109,17 +109,17 @@ Public Class DataAccess
     ''' which are then replaced by the provider's marker.
     ''' </summary>
     Public Function Execute(ByVal psSQL As String, ByVal ParamArray paValues() As Object) As DataSet
-        InitalizeDataComponents()
+        InitializeDataComponents()
 
         Dim loDataSet As DataSet = New DataSet
-        Dim lcSQLCommand As String
+        Dim lsFirstWord As String
 
         ' The verb is the text before the first space. "GetCases" or a statement with a leading
         ' space yields an empty verb and is run as a stored procedure.
         If psSQL.IndexOf(" ") < 0 Then
-            lcSQLCommand = ""
+            lsFirstWord = ""
         Else
-            lcSQLCommand = psSQL.Substring(0, psSQL.IndexOf(" "))
+            lsFirstWord = psSQL.Substring(0, psSQL.IndexOf(" "))
         End If
 
         'Set the command object
@@ -144,7 +144,7 @@ Public Class DataAccess
             coDbCommand.CommandText = String.Format(psSQL, laMarkers)
         End If
 
-        Select Case lcSQLCommand.Trim.ToUpper
+        Select Case lsFirstWord.Trim.ToUpper
             Case "SELECT"
                 'Fill the dataset
                 coDbCommand.CommandType = CommandType.Text
@@ -169,15 +169,15 @@ Public Class DataAccess
     ''' False. An empty array commits nothing and returns True.
     ''' </summary>
     Public Function ExecuteBatch(ByVal psSQL() As String) As Boolean
-        Dim lcCommand As String
+        Dim lsSQL As String
         ExecuteBatch = False
-        InitalizeDataComponents()
+        InitializeDataComponents()
         coDbTransaction = coDbConnection.BeginTransaction
         coDbCommand.Transaction = coDbTransaction
         Try
-            For Each lcCommand In psSQL
+            For Each lsSQL In psSQL
                 'Set the command object
-                coDbCommand.CommandText = lcCommand
+                coDbCommand.CommandText = lsSQL
                 coDbCommand.CommandType = CommandType.Text
                 coDbCommand.ExecuteNonQuery()
             Next
