@@ -82,12 +82,12 @@ Public Class Response
 
                     ' Send the request and load the response
                     loResponseXMLDocument = New XmlDocument
-                    loResponseXMLDocument.LoadXml(SendExtranet(CStr(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS").InnerText), _
-                                 CStr(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@UNAME").Value), _
-                                 CStr(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@PASSWORD").Value), _
-                                 CStr(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@PROXYIP").Value), _
-                                 CStr(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@PROXYUSERNAME").Value), _
-                                 CStr(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@PROXYPASSWORD").Value), _
+                    loResponseXMLDocument.LoadXml(SendExtranet(loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS").InnerText, _
+                                 loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@UNAME").Value, _
+                                 loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@PASSWORD").Value, _
+                                 loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@PROXYIP").Value, _
+                                 loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@PROXYUSERNAME").Value, _
+                                 loReinsurerNode.SelectSingleNode("TRANSPORT[@TYPE='EXTRANET']/HTTPS/@PROXYPASSWORD").Value, _
                                  loRequestXMLDocument.InnerXml))
                     loRequestXMLDocument = Nothing
 

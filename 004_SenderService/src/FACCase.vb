@@ -154,7 +154,7 @@ Public Class FACCase
             laHeaderBytes(2) = laBuffer.Clone
 
             laBuffer(0) = "--FACFileUpload" & vbCrLf & "Content-Disposition: form-data; name=""file1""; filename=""" & psCaseID & ".xml""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf
-            laBuffer(1) = poCaseXML.InnerXml.ToString.Trim
+            laBuffer(1) = poCaseXML.InnerXml.Trim
             laBuffer(2) = vbCrLf
             laBuffer(3) = laBuffer(0).Length + laBuffer(1).Length + laBuffer(2).Length
             laHeaderBytes(3) = laBuffer.Clone
@@ -164,7 +164,7 @@ Public Class FACCase
                 Dim loAttachment As FileStream = File.OpenRead(paFiles(liLoop))
 
                 laBuffer(0) = "--FACFileUpload" & vbCrLf & "Content-Disposition: form-data; name=""file" & (liLoop + 2).ToString & """; filename=""" & paFiles(liLoop) & """" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf
-                laBuffer(1) = paFiles(liLoop).ToString()
+                laBuffer(1) = paFiles(liLoop)
                 laBuffer(2) = vbCrLf
                 laBuffer(3) = laBuffer(0).Length + loAttachment.Length + laBuffer(2).Length
                 loAttachment.Close()

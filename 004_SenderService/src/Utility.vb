@@ -22,13 +22,8 @@ Public Class Utility
                 EventLog.CreateEventSource(lsSourceName, lsLogName)
             End If
 
-            Dim logWriter As New EventLog()
-            logWriter.Log = lsLogName
-            logWriter.Source = lsSourceName
-
             'If EntryType Is nothing take the default of Information.
             EventLog.WriteEntry(lsSourceName, psMessage, poEntryType)
-            logWriter.Dispose()
         Catch loEx As Exception
             'nothing left to do...
         End Try
